@@ -160,7 +160,7 @@ Public Class frmMain
                                     ntemp = CRC
                                     CRC = nc Xor ntemp
                                 Next
-                                CalcCRCString = Format(CRC, "X")
+                                CalcCRCString = Format(CRC, "X2")
                                 If StrComp(CalcCRCString, CRCString, vbBinaryCompare) = 0 Then
 
                                     ' While an erase is pending, any valid frame ends this poll.
@@ -362,7 +362,7 @@ Public Class frmMain
                                             CRC = nc Xor ntemp
                                         Next
 
-                                        CalcCRCString = Format(CRC, "X")
+                                        CalcCRCString = Format(CRC, "X2")
                                         If StrComp(CalcCRCString, CRCString, vbBinaryCompare) = 0 Then
                                             If StrComp(Mid(NutzString, 3, 1), "R", vbBinaryCompare) = 0 Then
                                                 ' $<>in RX Buffer !
