@@ -220,7 +220,7 @@ Public Class frmMain
             End While
             If nZ1_Connect = 0 Then
                 nTrys = nTrys + 1
-                ' After six ticks without a valid reply the buttons return to the connect state.
+                ' After six ticks in a row without a valid reply the buttons return to the connect state.
                 ' Timer1 is off while the modal message is open, because WinForms timers still
                 ' tick under MsgBox.
                 If (nTrys > 5) Then
@@ -233,6 +233,7 @@ Public Class frmMain
                     Timer1.Enabled = True
                 End If
             Else
+                nTrys = 0
                 btnReceive.Enabled = True
                 btnErase.Enabled = True
             End If

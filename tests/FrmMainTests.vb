@@ -30,8 +30,12 @@ Public Class FrmMainTests
     Sub StartLogger(Optional records As String = "records.txt")
         Stand.Add(Process.Start("socat", $"pty,raw,echo=0,link={Folder}/logger pty,raw,echo=0,link={Folder}/program"))
         WaitFor(Function() File.Exists(Folder & "/logger") AndAlso File.Exists(Folder & "/program"))
-        Stand.Add(Process.Start("mono", $"{Stubs}/bin/Debug/net48/Logger.exe {Folder}/logger {Path.Combine(Stubs, records)}"))
+        Stand.Add(StandIn(records))
     End Sub
+
+    Function StandIn(Optional records As String = "records.txt") As Process
+        Return Process.Start("mono", $"{Stubs}/bin/Debug/net48/Logger.exe {Folder}/logger {Path.Combine(Stubs, records)}")
+    End Function
 
     Sub StopLogger()
         For Each p As Process In Stand.Where(Function(s) Not s.HasExited)
@@ -110,6 +114,24 @@ Public Class FrmMainTests
         Assert.EndsWith("to PC !", Shown.Last())
         Assert.False(Form.btnReceive.Enabled)
         Assert.False(Form.btnErase.Enabled)
+    End Sub
+
+    <Fact>
+    Public Sub PollsMissedNowAndThenKeepTheConnection()
+        StartLogger()
+        Connect()
+        ' Twice four or five polls go unanswered, never six in a row.
+        For round As Integer = 1 To 2
+            Stand(1).Kill()
+            Stand(1).WaitForExit()
+            Dim until As Date = Date.Now.AddSeconds(4.5)
+            WaitFor(Function() Date.Now > until)
+            Stand(1) = StandIn()
+            until = Date.Now.AddSeconds(2.5)
+            WaitFor(Function() Date.Now > until)
+        Next
+        Assert.Empty(Shown)
+        Assert.True(Form.btnErase.Enabled)
     End Sub
 
     <Fact>

@@ -9,7 +9,7 @@ runner=${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools
 log=$(mktemp)
 set +e
 # A read that no logger answers never ends, so the run has a time limit.
-LD_PRELOAD=$PWD/stubs/bin/ptyfix.so MONO_IOMAP=all xvfb-run -a timeout 600 \
+LD_PRELOAD=$PWD/stubs/bin/ptyfix.so MONO_IOMAP=all xvfb-run -a timeout 300 \
   mono "$runner" tests/bin/Debug/net48/SerialPortInterface.Tests.dll -parallel none -noshadow | tee "$log"
 status=${PIPESTATUS[0]}
 grep -o 'Total: [0-9]*, Errors: [0-9]*, Failed: [0-9]*, Skipped: [0-9]*' "$log" |
