@@ -54,10 +54,10 @@ Public Class frmMain
                 cmbPort.Items.Add(myPort(mi))
 
             Next
-            ' With no ports the list is empty, Items(0) throws and the Catch shows the message.
-            cmbPort.Text = cmbPort.Items(0)
             btnReceive.Enabled = False
             btnErase.Enabled = False
+            ' With no ports the list is empty, Items(0) throws and the Catch shows the message.
+            cmbPort.Text = cmbPort.Items(0)
 
 
         Catch mex As Exception

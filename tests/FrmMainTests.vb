@@ -83,6 +83,7 @@ Public Class FrmMainTests
     Public Sub StartListsTheSerialPorts()
         Assert.Equal(IO.Ports.SerialPort.GetPortNames(), Form.cmbPort.Items.Cast(Of String)())
         Assert.Equal(IO.Ports.SerialPort.GetPortNames().Length = 0, Shown.Any(Function(t) t.Contains("No ComPort available")))
+        Assert.False(Form.btnReceive.Enabled OrElse Form.btnErase.Enabled)
     End Sub
 
     <Fact>
