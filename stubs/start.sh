@@ -3,8 +3,8 @@
 # serial cable (a socat pseudo-terminal pair), starts the stand-in on one end with a record file
 # (stubs/records.txt unless one is named), then the program; both close when the program closes.
 set -eu
+records=$(realpath "${1:-$(dirname "$0")/records.txt}")
 cd "$(dirname "$0")/.."
-records=$(realpath "${1:-stubs/records.txt}")
 dotnet build src -nologo -v q
 dotnet build stubs -nologo -v q
 gcc -shared -fPIC -o stubs/bin/ptyfix.so stubs/ptyfix.c -ldl
