@@ -85,8 +85,8 @@ Public Class frmMain
 
             If (opendone = 1) Then
 
-                ' ReadChar is only called after BytesToRead shows data, so this timeout rarely
-                ' applies.
+                ' ReadChar is only called after BytesToRead shows data. The read waits this long
+                ' for each reply.
                 SerialPort1.ReadTimeout = 500
                 btnConnect.Enabled = False
                 btnReceive.Enabled = False
@@ -108,7 +108,7 @@ Public Class frmMain
     End Sub
 
     Private Sub Timer2_Tick(Sender As Object, e As System.EventArgs) Handles Timer2.Tick
-        ProgressBar1.Value = ProgressBar1.Value + 1
+        If ProgressBar1.Value < ProgressBar1.Maximum Then ProgressBar1.Value = ProgressBar1.Value + 1
     End Sub
 
     Private Sub Timer1_Tick(Sender As Object, e As System.EventArgs) Handles Timer1.Tick
@@ -116,14 +116,20 @@ Public Class frmMain
         If opendone = 1 Then
 
             ' Stale bytes are dropped so the frame parsed here answers this poll.
-            SerialPort1.DiscardInBuffer()
-            RxString = ""
             Try
+                SerialPort1.DiscardInBuffer()
+                RxString = ""
                 SerialPort1.Write(">01?3E<")
             Catch ex As Exception
+                ' The port is gone, so the buttons return to the connect state.
+                Timer1.Enabled = False
+                btnReceive.Enabled = False
+                btnErase.Enabled = False
+                btnConnect.Enabled = True
                 MsgBox("Kein Tx möglich: " + vbCrLf + ex.Message & "", MsgBoxStyle.Critical)
                 SerialPort1.Close()
                 opendone = 0
+                Exit Sub
             End Try
             'Receive first Message
             nZ1_Connect = 0
@@ -141,6 +147,7 @@ Public Class frmMain
                                 nState = 1
                                 nCharCount = 0
                                 CRC = 0
+                                RxString = ""
                             End If
 
                         Case 1
@@ -195,10 +202,11 @@ Public Class frmMain
                                     ElseIf StrComp(Mid(NutzString, 3, 1), "!", vbBinaryCompare) = 0 Then
                                         MsgBreak = 1
                                         nZ1_Connect = 1
-                                        ' "!" stops the progress and clears the erase request
-                                        ' without a completion message.
+                                        ' "!" stops and empties the bar and clears the erase
+                                        ' request without a completion message.
                                         If nEraseFlag = 1 Then
                                             Timer2.Enabled = False
+                                            ProgressBar1.Value = 0
                                             nEraseFlag = 0
                                         End If
                                     Else
@@ -276,6 +284,7 @@ Public Class frmMain
         Dim WriteString As String
         Dim objWriter As StreamWriter
         Dim message As String
+        Dim RxDeadline As Date
 
         Dim Path As String = System.Environment.GetFolderPath(System.Environment.SpecialFolder.DesktopDirectory)
         FolderBrowserDialog1.SelectedPath = Path
@@ -328,11 +337,12 @@ Public Class frmMain
                     End If
 
                     SerialPort1.Write(Command)
+                    RxDeadline = Now.AddMilliseconds(SerialPort1.ReadTimeout)
 
                     nState = 0
                     loopFlag = 0
-                    ' This loop blocks the UI thread. It only leaves once a frame ends with "<" or
-                    ' grows too long.
+                    ' This loop blocks the UI thread. It only leaves once a frame ends with "<",
+                    ' grows too long or no reply comes in time.
                     While (loopFlag = 0)
                         If (SerialPort1.BytesToRead > 0) Then
                             ch = SerialPort1.ReadChar()
@@ -417,7 +427,7 @@ Public Class frmMain
                                                         End If
 
                                                         'Create record for File
-                                                        WriteString = Format(Datei, "D2") + " " + Format(datacounter, "D2") + " " + Mid(NutzString, 11, NutzString.Length - 11)
+                                                        WriteString = Format(Datei, "D2") + " " + Format(datacounter, "D2") + " " + Mid(NutzString, 11, NutzString.Length - 10)
 
                                                         If str.Length > 0 Then
                                                             'jede Datenzeile kommt hier erst mal wieder zurück in die Bearbeitung, PC hebt trotzdem alle Rohdaten auf
@@ -471,6 +481,10 @@ Public Class frmMain
                                         nCharCount = nCharCount + 1
                                     End If
                             End Select
+                        ElseIf Now > RxDeadline Then
+                            MsgBox("Logger Read Timeout", MsgBoxStyle.Critical)
+                            readDone = 1
+                            loopFlag = 1
                         End If
                     End While
 

@@ -174,6 +174,8 @@ Public Class FrmMainTests
     Public Sub EraseEmptiesTheLogger()
         StartLogger()
         Connect()
+        ' The bar fills in 1.4 s, and the stand-in's erase runs 3 s.
+        Form.Timer2.Interval = 10
         Form.btnErase.PerformClick()
         WaitFor(Function() Shown.Contains("Logger Erase Complete"))
         WaitFor(Function() Form.ProgressBar1.Value = 0 AndAlso Not Form.Timer2.Enabled)
@@ -190,7 +192,30 @@ Public Class FrmMainTests
         Form.btnErase.PerformClick()
         WaitFor(Function() Not Form.Timer2.Enabled)
         Assert.DoesNotContain("Logger Erase Complete", Shown)
+        Assert.Equal(0, Form.ProgressBar1.Value)
         Assert.True(Form.btnErase.Enabled)
+    End Sub
+
+    <Fact>
+    Public Sub ReadEndsWhenTheLoggerFallsSilent()
+        StartLogger()
+        Connect()
+        Stand(1).Kill()
+        Stand(1).WaitForExit()
+        Form.btnReceive.PerformClick()
+        Assert.Equal("Logger Read Timeout", Shown.Last())
+        Assert.True(Form.Timer1.Enabled)
+    End Sub
+
+    <Fact>
+    Public Sub LostCableClosesThePort()
+        StartLogger()
+        Connect()
+        Stand(0).Kill()
+        WaitFor(Function() Form.btnConnect.Enabled)
+        Assert.StartsWith("Kein Tx möglich", Shown.Last())
+        Assert.False(Form.SerialPort1.IsOpen)
+        Assert.False(Form.btnReceive.Enabled OrElse Form.btnErase.Enabled)
     End Sub
 
 End Class

@@ -8,7 +8,7 @@ gcc -shared -fPIC -o stubs/bin/ptyfix.so stubs/ptyfix.c -ldl
 runner=${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
 log=$(mktemp)
 set +e
-# A read that no logger answers never ends, so the run has a time limit.
+# A read or poll that hangs would never end, so the run has a time limit.
 LD_PRELOAD=$PWD/stubs/bin/ptyfix.so MONO_IOMAP=all xvfb-run -a timeout 300 \
   mono "$runner" tests/bin/Debug/net48/SerialPortInterface.Tests.dll -parallel none -noshadow | tee "$log"
 status=${PIPESTATUS[0]}
