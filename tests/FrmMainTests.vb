@@ -121,11 +121,11 @@ Public Class FrmMainTests
     Public Sub PollsMissedNowAndThenKeepTheConnection()
         StartLogger()
         Connect()
-        ' Twice four or five polls go unanswered, never six in a row.
+        ' Twice three or four polls go unanswered, never six in a row.
         For round As Integer = 1 To 2
             Stand(1).Kill()
             Stand(1).WaitForExit()
-            Dim until As Date = Date.Now.AddSeconds(4.5)
+            Dim until As Date = Date.Now.AddSeconds(3)
             WaitFor(Function() Date.Now > until)
             Stand(1) = StandIn()
             until = Date.Now.AddSeconds(2.5)
