@@ -61,7 +61,7 @@ Public Class frmMain
 
 
         Catch mex As Exception
-            MsgBox("No ComPort available: " + vbCrLf + mex.Message & "", MsgBoxStyle.Critical)
+            MsgBox("No ComPort available: " + vbCrLf + mex.Message, MsgBoxStyle.Critical)
         End Try
     End Sub
 
@@ -79,7 +79,7 @@ Public Class frmMain
             Try
                 SerialPort1.Open()
             Catch ex As Exception
-                MsgBox("No Open ComPort available: " + vbCrLf + ex.Message & "", MsgBoxStyle.OkOnly)
+                MsgBox("No Open ComPort available: " + vbCrLf + ex.Message, MsgBoxStyle.OkOnly)
                 opendone = 0
             End Try
 
@@ -126,7 +126,7 @@ Public Class frmMain
                 btnReceive.Enabled = False
                 btnErase.Enabled = False
                 btnConnect.Enabled = True
-                MsgBox("Kein Tx möglich: " + vbCrLf + ex.Message & "", MsgBoxStyle.Critical)
+                MsgBox("Kein Tx möglich: " + vbCrLf + ex.Message, MsgBoxStyle.Critical)
                 SerialPort1.Close()
                 opendone = 0
                 Exit Sub
@@ -270,7 +270,7 @@ Public Class frmMain
         Dim Seriennummer As Integer
         Dim Datei As Integer = 100
 
-        Dim uebertragen As Boolean = CType(True, Boolean)
+        Dim uebertragen As Boolean = True
         Dim DateiA As String = ""
         Dim ch
         Dim CRC As Integer
@@ -295,7 +295,7 @@ Public Class frmMain
 
             ' check if Logfile with SerialNrStr exists in the selected directory
             For Each foundFile As String In My.Computer.FileSystem.GetFiles(FolderBrowserDialog1.SelectedPath, FileIO.SearchOption.SearchTopLevelOnly)
-                If My.Computer.FileSystem.GetFileInfo(foundFile).Name.ToString().Contains(SerialNrStr) = True Then
+                If My.Computer.FileSystem.GetFileInfo(foundFile).Name.Contains(SerialNrStr) = True Then
                     uebertragen = False
                 End If
             Next
@@ -448,7 +448,7 @@ Public Class frmMain
                                                         ' even if it repeats the same numbers, so a new file
                                                         ' is opened for it. DateiA is cleared so the writer
                                                         ' is not closed twice.
-                                                        Datei = CInt(Datei) - 1
+                                                        Datei = Datei - 1
 
                                                     End If
 
