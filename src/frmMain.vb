@@ -40,8 +40,6 @@ Public Class frmMain
     Dim nState
     Dim nCharCount
     Dim CRC As Integer
-    Dim nc As Integer
-    Dim ntemp As Integer
     Dim opendone As Integer
 
 
@@ -163,9 +161,7 @@ Public Class frmMain
                                 ' last two, in hex. For ">01?3E<": 0x30 Xor 0x31 Xor 0x3F = 0x3E,
                                 ' sent as "3E".
                                 For Each c As Char In NutzString.ToCharArray()
-                                    nc = Convert.ToInt32(c)
-                                    ntemp = CRC
-                                    CRC = nc Xor ntemp
+                                    CRC = CRC Xor Convert.ToInt32(c)
                                 Next
                                 CalcCRCString = Format(CRC, "X2")
                                 If StrComp(CalcCRCString, CRCString, vbBinaryCompare) = 0 Then
@@ -274,12 +270,10 @@ Public Class frmMain
         Dim DateiA As String = ""
         Dim ch
         Dim CRC As Integer
-        Dim nc As Integer
         Dim nState
         Dim nCharCount
         Dim CRCString As String
         Dim NutzString As String
-        Dim ntemp As Integer
         Dim CalcCRCString As String
         Dim WriteString As String
         Dim objWriter As StreamWriter
@@ -368,9 +362,7 @@ Public Class frmMain
                                         ' Same XOR checksum as in the poll. ">01R53<" carries 0x30
                                         ' Xor 0x31 Xor 0x52 = 0x53.
                                         For Each c As Char In NutzString.ToCharArray()
-                                            nc = Convert.ToInt32(c)
-                                            ntemp = CRC
-                                            CRC = nc Xor ntemp
+                                            CRC = CRC Xor Convert.ToInt32(c)
                                         Next
 
                                         CalcCRCString = Format(CRC, "X2")
