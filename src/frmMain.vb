@@ -282,8 +282,8 @@ Public Class frmMain
 
         Dim Path As String = System.Environment.GetFolderPath(System.Environment.SpecialFolder.DesktopDirectory)
         FolderBrowserDialog1.SelectedPath = Path
-        Dim NewFileName As String
         Dim newDatei As String
+        Dim newSeriennummer As String
 
         If (FolderBrowserDialog1.ShowDialog() = DialogResult.OK) Then
 
@@ -394,20 +394,20 @@ Public Class frmMain
                                                             End If
 
                                                             Seriennummer = CInt(Mid(NutzString, 5, 2))
-                                                            newDatei = Format(Seriennummer + 1, "D3")
+                                                            newSeriennummer = Format(Seriennummer + 1, "D3")
                                                             Datei = CInt(Mid(NutzString, 8, 2))
                                                             ' Both numbers go into the name one higher. Fields
                                                             ' "04" and "07" give "Field005.008".
-                                                            NewFileName = Format(Datei + 1, "D3")
+                                                            newDatei = Format(Datei + 1, "D3")
 
                                                             If (Seriennummer = 2) And (Datei = 2) Then
                                                                 Seriennummer = 2
 
                                                             End If
 
-                                                            DateiA = FolderBrowserDialog1.SelectedPath + "\" + SerialNrStr + newDatei + "." + NewFileName
+                                                            DateiA = FolderBrowserDialog1.SelectedPath + "\" + SerialNrStr + newSeriennummer + "." + newDatei
 
-                                                            ReceiveFileTextBox.Text = SerialNrStr + newDatei + "." + NewFileName
+                                                            ReceiveFileTextBox.Text = SerialNrStr + newSeriennummer + "." + newDatei
                                                             ReceiveFileTextBox.Update()
 
                                                             ' new File for writing
