@@ -280,8 +280,8 @@ Public Class frmMain
         Dim message As String
         Dim RxDeadline As Date
 
-        Dim Path As String = System.Environment.GetFolderPath(System.Environment.SpecialFolder.DesktopDirectory)
-        FolderBrowserDialog1.SelectedPath = Path
+        Dim RecordType As String
+        FolderBrowserDialog1.SelectedPath = System.Environment.GetFolderPath(System.Environment.SpecialFolder.DesktopDirectory)
         Dim newDatei As String
         Dim newSeriennummer As String
 
@@ -374,12 +374,12 @@ Public Class frmMain
                                                 ' NutzString now lacks the first three payload
                                                 ' characters and the two checksum digits, so
                                                 ' position 1 holds "$" or "@".
-                                                Path = Mid(NutzString, 1, 1)
-                                                If StrComp(Path, "$", vbBinaryCompare) = 0 Then
+                                                RecordType = Mid(NutzString, 1, 1)
+                                                If StrComp(RecordType, "$", vbBinaryCompare) = 0 Then
 
 
-                                                    Path = Mid(NutzString, 3, 1)
-                                                    If StrComp(Path, "1", vbBinaryCompare) = 0 Then
+                                                    RecordType = Mid(NutzString, 3, 1)
+                                                    If StrComp(RecordType, "1", vbBinaryCompare) = 0 Then
 
                                                         ' Datei starts at 100 and the file field has two
                                                         ' digits, so the first "1" record always opens a
@@ -430,7 +430,7 @@ Public Class frmMain
                                                         objWriter.WriteLine(WriteString)
                                                         datacounter = datacounter + 1
 
-                                                    ElseIf (StrComp(Path, "2", vbBinaryCompare) = 0) And DateiA.Length > 0 Then
+                                                    ElseIf (StrComp(RecordType, "2", vbBinaryCompare) = 0) And DateiA.Length > 0 Then
                                                         objWriter.Close()
 
                                                         ' delete empty Datei
@@ -444,7 +444,7 @@ Public Class frmMain
 
                                                     End If
 
-                                                ElseIf StrComp(Path, "@", vbBinaryCompare) = 0 Then
+                                                ElseIf StrComp(RecordType, "@", vbBinaryCompare) = 0 Then
                                                     ' The "@" text is kept in str and added to every
                                                     ' later data line until another "@" record replaces
                                                     ' it.
