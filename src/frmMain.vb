@@ -260,7 +260,7 @@ Public Class frmMain
 
         Dim readDone As Integer = 0
         Dim loopFlag As Integer = 0
-        Dim str As String = ""
+        Dim AtRecordString As String = ""
         Dim SerialNrStr = "Field"
 
         Dim Seriennummer As Integer
@@ -421,9 +421,9 @@ Public Class frmMain
                                                         'Create record for File
                                                         WriteString = Format(Datei, "D2") + " " + Format(datacounter, "D2") + " " + Mid(NutzString, 11, NutzString.Length - 10)
 
-                                                        If str.Length > 0 Then
+                                                        If AtRecordString.Length > 0 Then
                                                             'jede Datenzeile kommt hier erst mal wieder zurück in die Bearbeitung, PC hebt trotzdem alle Rohdaten auf
-                                                            WriteString = WriteString + " " + str
+                                                            WriteString = WriteString + " " + AtRecordString
                                                         End If
 
                                                         ' file recording at local PC
@@ -445,10 +445,10 @@ Public Class frmMain
                                                     End If
 
                                                 ElseIf StrComp(RecordType, "@", vbBinaryCompare) = 0 Then
-                                                    ' The "@" text is kept in str and added to every
-                                                    ' later data line until another "@" record replaces
-                                                    ' it.
-                                                    str = Mid(NutzString, 5, NutzString.Length - 4)
+                                                    ' The "@" text is kept in AtRecordString and added to
+                                                    ' every later data line until another "@" record
+                                                    ' replaces it.
+                                                    AtRecordString = Mid(NutzString, 5, NutzString.Length - 4)
                                                 End If
 
                                                 loopFlag = 1
