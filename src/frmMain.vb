@@ -261,7 +261,7 @@ Public Class frmMain
         Dim readDone As Integer = 0
         Dim loopFlag As Integer = 0
         Dim AtRecordString As String = ""
-        Dim SerialNrStr = "Field"
+        Dim LogFilePrefix = "Field"
 
         Dim Seriennummer As Integer
         Dim Datei As Integer = 100
@@ -287,9 +287,9 @@ Public Class frmMain
 
         If (FolderBrowserDialog1.ShowDialog() = DialogResult.OK) Then
 
-            ' check if Logfile with SerialNrStr exists in the selected directory
+            ' check if Logfile with LogFilePrefix exists in the selected directory
             For Each foundFile As String In My.Computer.FileSystem.GetFiles(FolderBrowserDialog1.SelectedPath, FileIO.SearchOption.SearchTopLevelOnly)
-                If My.Computer.FileSystem.GetFileInfo(foundFile).Name.Contains(SerialNrStr) = True Then
+                If My.Computer.FileSystem.GetFileInfo(foundFile).Name.Contains(LogFilePrefix) = True Then
                     uebertragen = False
                 End If
             Next
@@ -405,9 +405,9 @@ Public Class frmMain
 
                                                             End If
 
-                                                            DateiA = FolderBrowserDialog1.SelectedPath + "\" + SerialNrStr + newSeriennummer + "." + newDatei
+                                                            DateiA = FolderBrowserDialog1.SelectedPath + "\" + LogFilePrefix + newSeriennummer + "." + newDatei
 
-                                                            ReceiveFileTextBox.Text = SerialNrStr + newSeriennummer + "." + newDatei
+                                                            ReceiveFileTextBox.Text = LogFilePrefix + newSeriennummer + "." + newDatei
                                                             ReceiveFileTextBox.Update()
 
                                                             ' new File for writing
